@@ -177,7 +177,7 @@ Friend Class WIMProjectDatabase
         Dim conn As Connection = Nothing
         Try
             Dim connName As New System.Guid("00000514-0000-0010-8000-00AA006D2EA4")
-            conn = CType(System.Activator.CreateInstance(System.Type.GetTypeFromCLSID(connName)), Connection)
+            conn = New Connection
             conn.ConnectionString = WimMdbConnectionString()
             conn.Open()
             Dim log As New WIMSysJobLog
@@ -201,7 +201,7 @@ Friend Class WIMProjectDatabase
                 If conn.State <> ObjectStateEnum.adStateClosed Then
                     conn.Close()
                 End If
-                Runtime.InteropServices.Marshal.ReleaseComObject(conn)
+                ReleaseComObject(conn)
                 conn = Nothing
             End If
         End Try

@@ -70,7 +70,7 @@ Public Class WIMSysJobLog
         Dim StatusCodeField As ADODB.Field = Nothing
         Try
             Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-            rs = CType(System.Activator.CreateInstance(System.Type.GetTypeFromCLSID(rsName)), Recordset)
+            rs = New Recordset
             rs.Open("SELECT ExecutingFlag, StatusCode FROM SYS_JOB_LOG WHERE UpdateNumber=(SELECT Max(UpdateNumber) FROM SYS_JOB_LOG)", conn, CursorTypeEnum.adOpenForwardOnly, _
                 LockTypeEnum.adLockReadOnly, _
                 CommandTypeEnum.adCmdText _
@@ -96,15 +96,15 @@ Public Class WIMSysJobLog
             Return False
         Finally
             If (rs Is Nothing) = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                ReleaseComObject(rs)
                 rs = Nothing
             End If
             If (ExecutingFlagField Is Nothing) = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(ExecutingFlagField)
+                ReleaseComObject(ExecutingFlagField)
                 ExecutingFlagField = Nothing
             End If
             If (StatusCodeField Is Nothing) = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(StatusCodeField)
+                ReleaseComObject(StatusCodeField)
                 StatusCodeField = Nothing
             End If
         End Try
@@ -123,7 +123,7 @@ Public Class WIMSysJobLog
             Dim rs As Recordset = Nothing
             Try
                 Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-                rs = CType(System.Activator.CreateInstance(System.Type.GetTypeFromCLSID(rsName)), Recordset)
+                rs = New Recordset
                 rs.Open("SYS_JOB_LOG", conn, CursorTypeEnum.adOpenKeyset, _
                     LockTypeEnum.adLockOptimistic, _
                     CommandTypeEnum.adCmdTable _
@@ -151,7 +151,7 @@ Public Class WIMSysJobLog
                 Return False
             Finally
                 If (rs Is Nothing) = False Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                    ReleaseComObject(rs)
                     rs = Nothing
                 End If
             End Try
@@ -168,7 +168,7 @@ Public Class WIMSysJobLog
         Dim rs As Recordset = Nothing
         Try
             Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-            rs = CType(System.Activator.CreateInstance(System.Type.GetTypeFromCLSID(rsName)), Recordset)
+            rs = New Recordset
             rs.Open("SYS_JOB_LOG", conn, CursorTypeEnum.adOpenKeyset, _
                 LockTypeEnum.adLockOptimistic, _
                 CommandTypeEnum.adCmdTable _
@@ -196,7 +196,7 @@ Public Class WIMSysJobLog
             Return False
         Finally
             If (rs Is Nothing) = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                ReleaseComObject(rs)
                 rs = Nothing
             End If
         End Try

@@ -15,10 +15,10 @@ Module WIMSysTable
         ByRef strStatus As String) As Boolean
         Dim rs As Recordset = Nothing
         Try
-            ' The object is created from a class ID and cast to Recordset, so the Finally
-            ' block releases it with ReleaseComObject.
+            ' The Finally block releases it with ReleaseComObject, which touches only a COM
+            ' object.
             Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-            rs = CType(System.Activator.CreateInstance(System.Type.GetTypeFromCLSID(rsName)), Recordset)
+            rs = New Recordset
             rs.Open("SYS_TABLE", conn, CursorTypeEnum.adOpenKeyset, _
                 LockTypeEnum.adLockOptimistic, _
                 CommandTypeEnum.adCmdTable _
@@ -43,7 +43,7 @@ Module WIMSysTable
             Return False
         Finally
             If (rs Is Nothing) = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                ReleaseComObject(rs)
                 rs = Nothing
             End If
         End Try

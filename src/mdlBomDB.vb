@@ -164,7 +164,7 @@ Module mdlBomDB
             ' paths.
             If dbW IsNot Nothing Then
                 dbW.Close()
-                Marshal.ReleaseComObject(dbW)
+                ReleaseComObject(dbW)
                 dbW = Nothing
             End If
         End Try
@@ -255,18 +255,18 @@ Module mdlBomDB
                 ret = False
             Finally
                 If tb IsNot Nothing Then
-                    Marshal.ReleaseComObject(tb)
+                    ReleaseComObject(tb)
                     tb = Nothing
                 End If
             End Try
         Next
 
-        Marshal.ReleaseComObject(tbls)
+        ReleaseComObject(tbls)
         tbls = Nothing
         ' The catalog is detached from the connection before release, so the caller can keep using
         ' and later close the connection.
         cat.ActiveConnection = Nothing
-        Marshal.ReleaseComObject(cat)
+        ReleaseComObject(cat)
         cat = Nothing
 
         Return ret
@@ -307,8 +307,8 @@ Module mdlBomDB
                     If (CBool(prp1.Value) AndAlso (prp2.Value = strDataSource) AndAlso .Name.EndsWith(cstrTableNameLinkPostfix)) Then
                         tbls.Delete(tb.Name)
                     End If
-                    Marshal.ReleaseComObject(prp1)
-                    Marshal.ReleaseComObject(prp2)
+                    ReleaseComObject(prp1)
+                    ReleaseComObject(prp2)
                 End With
                 ret = True
             Catch tmpEx As Exception
@@ -316,15 +316,15 @@ Module mdlBomDB
                 ret = False
             Finally
                 If tb IsNot Nothing Then
-                    Marshal.ReleaseComObject(tb)
+                    ReleaseComObject(tb)
                     tb = Nothing
                 End If
             End Try
         Next
-        Marshal.ReleaseComObject(tbls)
+        ReleaseComObject(tbls)
         tbls = Nothing
         cat.ActiveConnection = Nothing
-        Marshal.ReleaseComObject(cat)
+        ReleaseComObject(cat)
         cat = Nothing
         Return ret
     End Function
@@ -367,23 +367,23 @@ Module mdlBomDB
                 ret = False
             Finally
                 If dt1 IsNot Nothing Then
-                    Marshal.ReleaseComObject(dt1)
+                    ReleaseComObject(dt1)
                     dt1 = Nothing
                 End If
                 If dt2 IsNot Nothing Then
-                    Marshal.ReleaseComObject(dt2)
+                    ReleaseComObject(dt2)
                     dt2 = Nothing
                 End If
                 If tb IsNot Nothing Then
-                    Marshal.ReleaseComObject(tb)
+                    ReleaseComObject(tb)
                     tb = Nothing
                 End If
             End Try
         Next
-        Marshal.ReleaseComObject(tbls)
+        ReleaseComObject(tbls)
         tbls = Nothing
         cat.ActiveConnection = Nothing
-        Marshal.ReleaseComObject(cat)
+        ReleaseComObject(cat)
         cat = Nothing
 
         Return ret
@@ -434,9 +434,9 @@ Module mdlBomDB
                     prp1.Value = True
                     prp2.Value = strDataSource
                     prp3.Value = caryTableNamesMdb(i)
-                    Marshal.ReleaseComObject(prp1)
-                    Marshal.ReleaseComObject(prp2)
-                    Marshal.ReleaseComObject(prp3)
+                    ReleaseComObject(prp1)
+                    ReleaseComObject(prp2)
+                    ReleaseComObject(prp3)
                 End With
                 tbls.Append(tb)
             Catch tmpEx As Exception
@@ -444,15 +444,15 @@ Module mdlBomDB
                 ret = False
             Finally
                 If tb IsNot Nothing Then
-                    Marshal.ReleaseComObject(tb)
+                    ReleaseComObject(tb)
                     tb = Nothing
                 End If
             End Try
         Next
-        Marshal.ReleaseComObject(tbls)
+        ReleaseComObject(tbls)
         tbls = Nothing
         cat.ActiveConnection = Nothing
-        Marshal.ReleaseComObject(cat)
+        ReleaseComObject(cat)
         cat = Nothing
         Return ret
     End Function
@@ -490,9 +490,9 @@ Module mdlBomDB
                         dt3.Value = caryTableNamesOdbc(i)
                     End If
 
-                    Marshal.ReleaseComObject(dt1)
-                    Marshal.ReleaseComObject(dt2)
-                    Marshal.ReleaseComObject(dt3)
+                    ReleaseComObject(dt1)
+                    ReleaseComObject(dt2)
+                    ReleaseComObject(dt3)
                 End With
                 tbls.Append(tb)
             Catch tmpEx As Exception
@@ -500,16 +500,16 @@ Module mdlBomDB
                 ret = False
             Finally
                 If tb IsNot Nothing Then
-                    Marshal.ReleaseComObject(tb)
+                    ReleaseComObject(tb)
                     tb = Nothing
                 End If
             End Try
         Next
 
-        Marshal.ReleaseComObject(tbls)
+        ReleaseComObject(tbls)
         tbls = Nothing
         cat.ActiveConnection = Nothing
-        Marshal.ReleaseComObject(cat)
+        ReleaseComObject(cat)
         cat = Nothing
 
         Return ret
@@ -723,7 +723,7 @@ Module mdlBomDB
         Finally
             If dbW IsNot Nothing Then
                 dbW.Close()
-                Marshal.ReleaseComObject(dbW)
+                ReleaseComObject(dbW)
                 dbW = Nothing
             End If
         End Try
@@ -747,11 +747,19 @@ Module mdlBomDB
         Catch tmpEx As Exception
         Finally
             If rs IsNot Nothing Then
-                Marshal.ReleaseComObject(rs)
+                ReleaseComObject(rs)
                 rs = Nothing
             End If
         End Try
         Return tmpRet
     End Function
+
+    ''' <summary>
+    ''' Releases the object only when it is a COM object; any other object is left to the garbage
+    ''' collector.
+    ''' </summary>
+    Friend Sub ReleaseComObject(ByVal o As Object)
+        If Marshal.IsComObject(o) Then Marshal.ReleaseComObject(o)
+    End Sub
 
 End Module
