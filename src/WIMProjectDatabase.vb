@@ -141,7 +141,7 @@ Friend Class WIMProjectDatabase
             Return False
         End If
 
-        Return ImportBomMastorConnectionString(WimMdbConnectionString(), isUsingWpTerm, strStatus)
+        Return ImportBomMastorConnectionString(WimMdbConnectionString(strBomDbPath), isUsingWpTerm, strStatus)
     End Function
     Friend Function DeleteAllBoms(ByRef strStatus As String) As Boolean
         strStatus = ""
@@ -151,9 +151,9 @@ Friend Class WIMProjectDatabase
     ''' Example for a 32-bit process with DatabasePath C:\w\wim.mdb:
     ''' "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=False;Data Source=C:\w\wim.mdb".
     ''' A 64-bit process uses the provider name from the DLL. Returns Nothing for other pointer
-    ''' sizes.
+    ''' sizes. strDbPath, when given, replaces DatabasePath as the Data Source.
     ''' </summary>
-    Private Function WimMdbConnectionString() As String
+    Private Function WimMdbConnectionString(Optional strDbPath As String = Nothing) As String
         Dim strConnString As New System.Text.StringBuilder(1024)
         DenkiGetDatabaseProviderNameA(strConnString, 1024)
         Dim strConString As String
@@ -164,7 +164,7 @@ Friend Class WIMProjectDatabase
         Else
             Return Nothing
         End If
-        Return String.Format(strConString, Me.m_strWIMDBPath)
+        Return String.Format(strConString, If(strDbPath, Me.m_strWIMDBPath))
     End Function
 
     ''' <summary>
