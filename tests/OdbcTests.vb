@@ -34,10 +34,8 @@ Public Class OdbcTests
         Project.Exec(p.Wim, "INSERT INTO TBL_PIN VALUES (@p0)", "S")
 
         Dim status As String = Nothing
-        Assert.True(New WimBomManager(p.Wim).ImportBomMastor(False, status), status)
-        For Each table As String In Project.BomTables
-            Assert.Equal("S", p.Codes(table))
-        Next
+        Assert.True(p.Import(status), status)
+        Assert.Equal("S|S|S|S|S", p.BomCodes())
         Assert.DoesNotContain(p.TableNames(), Function(n) n.EndsWith("_LINK"))
     End Sub
 
@@ -49,10 +47,8 @@ Public Class OdbcTests
         Project.Exec(p.Wim, "INSERT INTO TBL_PIN VALUES (@p0)", "O")
 
         Dim status As String = Nothing
-        Assert.True(New WimBomManager(p.Wim).ImportBomMastor(False, status), status)
-        For Each table As String In Project.BomTables
-            Assert.Equal("O", p.Codes(table))
-        Next
+        Assert.True(p.Import(status), status)
+        Assert.Equal("O|O|O|O|O", p.BomCodes())
     End Sub
 
     <Fact>
@@ -62,7 +58,7 @@ Public Class OdbcTests
         Project.Exec(p.Wim, "INSERT INTO TBL_PIN VALUES (@p0)", "S")
 
         Dim status As String = Nothing
-        Assert.False(New WimBomManager(p.Wim).ImportBomMastor(False, status))
+        Assert.False(p.Import(status))
         Assert.Contains("password authentication failed", status)
         Assert.Equal("0|1|3", p.LastJob())
     End Sub

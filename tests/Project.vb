@@ -74,6 +74,16 @@ Friend Class Project
         Return String.Join(",", Query(Wim, "SELECT code FROM " & table & " ORDER BY code"))
     End Function
 
+    ''' <summary>The codes of the five BOM tables: "A,B|B|B|B|B".</summary>
+    Friend Function BomCodes() As String
+        Return String.Join("|", BomTables.Select(Function(table) Codes(table)))
+    End Function
+
+    ''' <summary>Imports from the configured parts database through the public class.</summary>
+    Friend Function Import(ByRef status As String, Optional isUsingWpTerm As Boolean = False) As Boolean
+        Return New WimBomManager(Wim).ImportBomMastor(isUsingWpTerm, status)
+    End Function
+
     ''' <summary>The tables and links of the WIM database, as ADOX lists them.</summary>
     Friend Function TableNames() As List(Of String)
         Dim conn As New ADODB.Connection With {.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Wim}
