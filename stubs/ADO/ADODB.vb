@@ -89,6 +89,11 @@ Namespace ADODB
             End Using
         End Sub
 
+        ''' <summary>The parameter names that Exec binds: "@p0,@p1" for two values.</summary>
+        Friend Shared Function Marks(count As Integer) As String
+            Return String.Join(",", Enumerable.Range(0, count).Select(Function(i) "@p" & i))
+        End Function
+
         ''' <summary>Runs a query and returns its column names and its rows.</summary>
         Friend Function Query(sql As String, Optional ByRef columns As List(Of String) = Nothing) As List(Of Object())
             Dim rows As New List(Of Object())
@@ -117,16 +122,15 @@ Namespace ADODB
                 Using odbc As New OdbcConnection(providerString.Substring(5))
                     odbc.Open()
                     Using read As New OdbcCommand("SELECT * FROM " & remoteTable, odbc), reader = read.ExecuteReader()
-                        Dim columns As New List(Of String), marks As New List(Of String)
+                        Dim columns As New List(Of String)
                         For i As Integer = 0 To reader.FieldCount - 1
                             columns.Add("[" & reader.GetName(i) & "]")
-                            marks.Add("@p" & i)
                         Next
                         Exec("CREATE TEMP TABLE [" & name & "] (" & String.Join(",", columns) & ")")
                         Dim row(reader.FieldCount - 1) As Object
                         While reader.Read()
                             reader.GetValues(row)
-                            Exec("INSERT INTO temp.[" & name & "] VALUES (" & String.Join(",", marks) & ")", row)
+                            Exec("INSERT INTO temp.[" & name & "] VALUES (" & Marks(columns.Count) & ")", row)
                         End While
                     End Using
                 End Using
@@ -230,11 +234,7 @@ Namespace ADODB
             Next
             Dim rowid As Integer = m_columns.Count - 1
             If m_isNew Then
-                Dim marks As New List(Of String)
-                For i As Integer = 0 To names.Count - 1
-                    marks.Add("@p" & i)
-                Next
-                m_connection.Exec("INSERT INTO [" & m_table & "] (" & String.Join(",", names) & ") VALUES (" & String.Join(",", marks) & ")", values.ToArray())
+                m_connection.Exec("INSERT INTO [" & m_table & "] (" & String.Join(",", names) & ") VALUES (" & Connection.Marks(names.Count) & ")", values.ToArray())
                 ' Reads the row back, so its autonumber is seen.
                 m_rows(m_position) = m_connection.Query("SELECT *, rowid FROM [" & m_table & "] WHERE rowid = last_insert_rowid()")(0)
             Else
