@@ -112,7 +112,8 @@ Public Class WIMSysJobLog
     End Function
 
     ''' <summary>
-    ''' Refuses to start while the newest job is still flagged as executing.
+    ''' Refuses to start while the newest job is still flagged as executing, or when it cannot be
+    ''' read; strStatus then holds GetLastJob's message.
     ''' </summary>
     Friend Function StartJob(ByVal conn As Connection, ByRef strStatus As String, ByVal strTaskName As String) As Boolean
         If GetLastJob(conn, strStatus) Then
@@ -155,6 +156,8 @@ Public Class WIMSysJobLog
                     rs = Nothing
                 End If
             End Try
+        Else
+            Return False
         End If
         Return True
     End Function
