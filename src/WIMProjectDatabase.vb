@@ -68,7 +68,7 @@ Friend Class WIMProjectDatabase
             Dim fReadOk As Boolean = False
             If m_nDatabase <> CType(0, IntPtr) Then
                 fReadOk = DenkiGetDatabaseConnectionString(m_nDatabase, strConnString, 1024)
-                If fReadOk Then
+                If fReadOk AndAlso Not String.IsNullOrWhiteSpace(strConnString.ToString()) Then
                     m_strBomDbConnection = strConnString.ToString()
                     m_bProjValid = True
                 End If
