@@ -141,6 +141,7 @@ Module mdlBomDB
                     strStatus = strStatus & tmpStrStatus
                 End If
 
+                tmpStrStatus = Nothing
                 If Not dropCodeListTable(dbW, tmpStrStatus) Then
                     If Not String.IsNullOrEmpty(strStatus) Then strStatus = strStatus & vbCrLf
                     strStatus = strStatus & tmpStrStatus
@@ -290,7 +291,7 @@ Module mdlBomDB
     ''' the connection string. Links to other files are kept.
     ''' </summary>
     Private Function resetLinksMdb(ByVal conn As ADODB.Connection, ByVal strDataSource As String, ByRef strStatus As String) As Boolean
-        Dim ret As Boolean = False
+        Dim ret As Boolean = True
         strStatus = ""
         Dim cat As New ADOX.Catalog
         cat.ActiveConnection = conn
@@ -310,7 +311,6 @@ Module mdlBomDB
                     ReleaseComObject(prp1)
                     ReleaseComObject(prp2)
                 End With
-                ret = True
             Catch tmpEx As Exception
                 strStatus = strStatus & tmpEx.Message
                 ret = False
@@ -361,7 +361,6 @@ Module mdlBomDB
                         tbls.Delete(tb.Name)
                     End If
                 End With
-                ret = True
             Catch tmpEx As Exception
                 strStatus = strStatus & tmpEx.Message
                 ret = False
