@@ -176,7 +176,6 @@ Friend Class WIMProjectDatabase
         Dim iRet As Integer = 0
         Dim conn As Connection = Nothing
         Try
-            Dim connName As New System.Guid("00000514-0000-0010-8000-00AA006D2EA4")
             conn = New Connection
             conn.ConnectionString = WimMdbConnectionString()
             conn.Open()

@@ -69,7 +69,6 @@ Public Class WIMSysJobLog
         Dim ExecutingFlagField As ADODB.Field = Nothing
         Dim StatusCodeField As ADODB.Field = Nothing
         Try
-            Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
             rs = New Recordset
             rs.Open("SELECT ExecutingFlag, StatusCode FROM SYS_JOB_LOG WHERE UpdateNumber=(SELECT Max(UpdateNumber) FROM SYS_JOB_LOG)", conn, CursorTypeEnum.adOpenForwardOnly, _
                 LockTypeEnum.adLockReadOnly, _
@@ -123,7 +122,6 @@ Public Class WIMSysJobLog
             End If
             Dim rs As Recordset = Nothing
             Try
-                Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
                 rs = New Recordset
                 rs.Open("SYS_JOB_LOG", conn, CursorTypeEnum.adOpenKeyset, _
                     LockTypeEnum.adLockOptimistic, _
@@ -170,7 +168,6 @@ Public Class WIMSysJobLog
     Friend Function EndJob(ByVal conn As Connection, ByRef strStatus As String, ByVal finished As Boolean) As Boolean
         Dim rs As Recordset = Nothing
         Try
-            Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
             rs = New Recordset
             rs.Open("SYS_JOB_LOG", conn, CursorTypeEnum.adOpenKeyset, _
                 LockTypeEnum.adLockOptimistic, _

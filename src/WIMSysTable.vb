@@ -17,7 +17,6 @@ Module WIMSysTable
         Try
             ' The Finally block releases it with ReleaseComObject, which touches only a COM
             ' object.
-            Dim rsName As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
             rs = New Recordset
             rs.Open("SYS_TABLE", conn, CursorTypeEnum.adOpenKeyset, _
                 LockTypeEnum.adLockOptimistic, _
