@@ -196,7 +196,7 @@ Friend Class WIMProjectDatabase
             strStatus = strStatus & ex.Message
             Return -1
         Finally
-            If (conn Is Nothing) = False Then
+            If conn IsNot Nothing Then
                 If conn.State <> ObjectStateEnum.adStateClosed Then
                     conn.Close()
                 End If

@@ -94,15 +94,15 @@ Public Class WIMSysJobLog
             strStatus = ex.Message
             Return False
         Finally
-            If (rs Is Nothing) = False Then
+            If rs IsNot Nothing Then
                 ReleaseComObject(rs)
                 rs = Nothing
             End If
-            If (ExecutingFlagField Is Nothing) = False Then
+            If ExecutingFlagField IsNot Nothing Then
                 ReleaseComObject(ExecutingFlagField)
                 ExecutingFlagField = Nothing
             End If
-            If (StatusCodeField Is Nothing) = False Then
+            If StatusCodeField IsNot Nothing Then
                 ReleaseComObject(StatusCodeField)
                 StatusCodeField = Nothing
             End If
@@ -149,7 +149,7 @@ Public Class WIMSysJobLog
                 strStatus = ex.Message
                 Return False
             Finally
-                If (rs Is Nothing) = False Then
+                If rs IsNot Nothing Then
                     ReleaseComObject(rs)
                     rs = Nothing
                 End If
@@ -195,7 +195,7 @@ Public Class WIMSysJobLog
             strStatus = ex.Message
             Return False
         Finally
-            If (rs Is Nothing) = False Then
+            If rs IsNot Nothing Then
                 ReleaseComObject(rs)
                 rs = Nothing
             End If

@@ -41,7 +41,7 @@ Module WIMSysTable
             strStatus = ex.Message
             Return False
         Finally
-            If (rs Is Nothing) = False Then
+            If rs IsNot Nothing Then
                 ReleaseComObject(rs)
                 rs = Nothing
             End If
