@@ -60,19 +60,18 @@ Friend Class WIMProjectDatabase
     Friend Sub New(strWimDbPath As String)
         Try
             Dim strConnString As New System.Text.StringBuilder(1024)
-            strConnString.Clear()
 
             ' A zero handle means the settings could not be opened. A non-zero handle is
             ' closed as soon as it has been read.
-            Dim m_nDatabase As IntPtr = DenkiOpenDatabaseSettings("ACAD-Parts")
+            Dim nDatabase As IntPtr = DenkiOpenDatabaseSettings("ACAD-Parts")
             Dim fReadOk As Boolean = False
-            If m_nDatabase <> CType(0, IntPtr) Then
-                fReadOk = DenkiGetDatabaseConnectionString(m_nDatabase, strConnString, 1024)
+            If nDatabase <> IntPtr.Zero Then
+                fReadOk = DenkiGetDatabaseConnectionString(nDatabase, strConnString, 1024)
                 If fReadOk AndAlso Not String.IsNullOrWhiteSpace(strConnString.ToString()) Then
                     m_strBomDbConnection = strConnString.ToString()
                     m_bProjValid = True
                 End If
-                DenkiCloseDatabaseSettings(m_nDatabase)
+                DenkiCloseDatabaseSettings(nDatabase)
             End If
 
             ' Falls back when the read failed or returned only blanks.
@@ -154,13 +153,13 @@ Friend Class WIMProjectDatabase
     ''' sizes. strDbPath, when given, replaces DatabasePath as the Data Source.
     ''' </summary>
     Private Function WimMdbConnectionString(Optional strDbPath As String = Nothing) As String
-        Dim strConnString As New System.Text.StringBuilder(1024)
-        DenkiGetDatabaseProviderNameA(strConnString, 1024)
+        Dim strProviderName As New System.Text.StringBuilder(1024)
+        DenkiGetDatabaseProviderNameA(strProviderName, 1024)
         Dim strConString As String
         If IntPtr.Size = 4 Then
             strConString = "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=False;Data Source={0}"
         ElseIf IntPtr.Size = 8 Then
-            strConString = "Provider=" & strConnString.ToString() & ";Persist Security Info=False;Data Source={0}"
+            strConString = "Provider=" & strProviderName.ToString() & ";Persist Security Info=False;Data Source={0}"
         Else
             Return Nothing
         End If
