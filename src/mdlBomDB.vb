@@ -341,9 +341,9 @@ Module mdlBomDB
         Dim tbls As ADOX.Tables = cat.Tables
         For i As Integer = (tbls.Count - 1) To 0 Step -1
             Dim tb As ADOX.Table = Nothing
-            Dim dt1 As ADOX.Property = Nothing
-            Dim dt2 As ADOX.Property = Nothing
-            Dim s_ As String
+            Dim prp1 As ADOX.Property = Nothing
+            Dim prp2 As ADOX.Property = Nothing
+            Dim strProviderString As String
 
             Try
                 tb = tbls.Item(i)
@@ -351,13 +351,13 @@ Module mdlBomDB
                     ' Continue For inside Try still runs Finally, so the properties fetched so far
                     ' are released.
                     If (.Name.EndsWith(cstrTableNameLinkPostfix) = False) Then Continue For
-                    dt1 = .Properties("Jet OLEDB:Create Link")
-                    If dt1.Value <> True Then Continue For
-                    dt2 = .Properties("Jet OLEDB:Link Provider String")
+                    prp1 = .Properties("Jet OLEDB:Create Link")
+                    If prp1.Value <> True Then Continue For
+                    prp2 = .Properties("Jet OLEDB:Link Provider String")
 
-                    s_ = dt2.Value.ToString
-                    If String.IsNullOrEmpty(s_) Then Continue For
-                    If 0 <= s_.IndexOf("DSN=ACAD-Parts_Ixvidex") Then
+                    strProviderString = prp2.Value.ToString
+                    If String.IsNullOrEmpty(strProviderString) Then Continue For
+                    If 0 <= strProviderString.IndexOf("DSN=ACAD-Parts_Ixvidex") Then
                         tbls.Delete(tb.Name)
                     End If
                 End With
@@ -365,13 +365,13 @@ Module mdlBomDB
                 strStatus = strStatus & tmpEx.Message
                 ret = False
             Finally
-                If dt1 IsNot Nothing Then
-                    ReleaseComObject(dt1)
-                    dt1 = Nothing
+                If prp1 IsNot Nothing Then
+                    ReleaseComObject(prp1)
+                    prp1 = Nothing
                 End If
-                If dt2 IsNot Nothing Then
-                    ReleaseComObject(dt2)
-                    dt2 = Nothing
+                If prp2 IsNot Nothing Then
+                    ReleaseComObject(prp2)
+                    prp2 = Nothing
                 End If
                 If tb IsNot Nothing Then
                     ReleaseComObject(tb)
@@ -470,28 +470,28 @@ Module mdlBomDB
         For i As Integer = 0 To (caryTableNamesOdbc.Length - 1)
             Dim tb As ADOX.Table = Nothing
             Try
-                Dim dt1 As ADOX.Property = Nothing
-                Dim dt2 As ADOX.Property = Nothing
-                Dim dt3 As ADOX.Property = Nothing
+                Dim prp1 As ADOX.Property = Nothing
+                Dim prp2 As ADOX.Property = Nothing
+                Dim prp3 As ADOX.Property = Nothing
                 tb = New ADOX.Table
                 With tb
                     .Name = String.Concat(caryTableNamesOdbc(i), cstrTableNameLinkPostfix)
                     .ParentCatalog = cat
-                    dt1 = .Properties("Jet OLEDB:Create Link")
-                    dt2 = .Properties("Jet OLEDB:Link Provider String")
-                    dt3 = .Properties("Jet OLEDB:Remote Table Name")
+                    prp1 = .Properties("Jet OLEDB:Create Link")
+                    prp2 = .Properties("Jet OLEDB:Link Provider String")
+                    prp3 = .Properties("Jet OLEDB:Remote Table Name")
 
-                    dt1.Value = True
-                    dt2.Value = String.Concat("ODBC;DSN=ACAD-Parts_Ixvidex;UID=", strUserID, ";PWD=", strPassWord, ";")
+                    prp1.Value = True
+                    prp2.Value = String.Concat("ODBC;DSN=ACAD-Parts_Ixvidex;UID=", strUserID, ";PWD=", strPassWord, ";")
                     If dbType = db_type.db_oracle Then
-                        dt3.Value = String.Concat(strUserID, ".", caryTableNamesOdbc(i))
+                        prp3.Value = String.Concat(strUserID, ".", caryTableNamesOdbc(i))
                     Else
-                        dt3.Value = caryTableNamesOdbc(i)
+                        prp3.Value = caryTableNamesOdbc(i)
                     End If
 
-                    ReleaseComObject(dt1)
-                    ReleaseComObject(dt2)
-                    ReleaseComObject(dt3)
+                    ReleaseComObject(prp1)
+                    ReleaseComObject(prp2)
+                    ReleaseComObject(prp3)
                 End With
                 tbls.Append(tb)
             Catch tmpEx As Exception
