@@ -28,8 +28,8 @@ Module mdlBomDB
     ''' missing from denkiowner. Both are made with SELECT INTO, so they must not exist when a pass
     ''' starts.
     ''' </summary>
-    Friend cstrTableNamesWork0 = "ZZZ_TEMP_CODE_LIST0"
-    Friend cstrTableNamesWork1 = "ZZZ_TEMP_CODE_LIST1"
+    Friend cstrTableNamesWork0 As String = "ZZZ_TEMP_CODE_LIST0"
+    Friend cstrTableNamesWork1 As String = "ZZZ_TEMP_CODE_LIST1"
 
     Enum db_type
         db_nodef
@@ -246,7 +246,7 @@ Module mdlBomDB
                 With tb
                     ' The name compare ignores case. An error on one table does not stop the loop;
                     ' its message is appended and the result becomes False.
-                    If (String.Compare(.Name.ToString, cstrTableNamesWork0, True) = 0 OrElse String.Compare(.Name.ToString, cstrTableNamesWork1, True) = 0) Then
+                    If (String.Compare(.Name, cstrTableNamesWork0, True) = 0 OrElse String.Compare(.Name, cstrTableNamesWork1, True) = 0) Then
                         tbls.Delete(tb.Name)
                     End If
                 End With
@@ -600,7 +600,7 @@ Module mdlBomDB
     ''' Work1 receives each missing code once. The count comes from getSqlValue. A DBNull result,
     ''' from no row or from a failed query, is treated as zero.
     ''' </summary>
-    Private Function setDistinctTable(ByVal conn As ADODB.Connection, ByRef strStatus As String, ByRef count As Integer) As Object
+    Private Function setDistinctTable(ByVal conn As ADODB.Connection, ByRef strStatus As String, ByRef count As Integer) As Boolean
         Dim strSqlFmt As String = "SELECT * INTO {1} FROM (SELECT DISTINCT {0}.CODE FROM {0} LEFT JOIN denkiowner ON {0}.CODE = denkiowner.code WHERE (denkiowner.code Is Null));"
         Dim strSqlGetRecord As String = "SELECT COUNT(*) FROM {0}"
         Dim strSql As String = String.Format(strSqlFmt, cstrTableNamesWork0, cstrTableNamesWork1)
